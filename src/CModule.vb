@@ -189,7 +189,7 @@ Friend Class CModule
     Friend Function GetHash(ByVal CodeModuleText As String) As String
         If String.IsNullOrWhiteSpace(CodeModuleText) Then Return ""
         Using md5Hash = MD5.Create()
-            Dim data As Byte() = md5Hash.ComputeHash(Encoding.UTF8.GetBytes(CodeModuleText))
+            Dim data As Byte() = md5Hash.ComputeHash(System.Text.Encoding.UTF8.GetBytes(CodeModuleText))
             Dim s As StringBuilder = New StringBuilder()
             For i = 0 To data.Length - 1
                 s.Append(data(i).ToString("X2"))

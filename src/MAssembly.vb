@@ -1,5 +1,8 @@
 Imports System.Reflection
 
+<Assembly: AssemblyTitle(MAssembly.AssemblyTitle)>
+<Assembly: AssemblyDescription(MAssembly.AssemblyDescription)>
+
 Module MAssembly
     Public Const Guid3 As String = "AAA00961-AA05-AA92-AAAA-000000000"
 

@@ -3,9 +3,7 @@
 Friend NotInheritable Class Settings
     Inherits Global.System.Configuration.ApplicationSettingsBase
 
-    Public ReadOnly AddColons As Boolean
-    Public ReadOnly AddErrorsHandlers As Boolean = True
-    Public ReadOnly AddLinesNumbers As Boolean = True
+    Public ReadOnly TabWidth As Integer = 4
 
     Public ReadOnly CompileRegex As Boolean = True
 
@@ -43,4 +41,52 @@ Friend NotInheritable Class Settings
             Me("AutoIndent") = value
         End Set
     End Property
+
+    <Global.System.Configuration.UserScopedSettingAttribute()>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>
+    <Global.System.Configuration.DefaultSettingValueAttribute("False")>
+    Public Property AddColons() As Boolean
+        Get
+            Return CBool(Me("AddColons"))
+        End Get
+        Set(ByVal value As Boolean)
+            Me("AddColons") = value
+        End Set
+    End Property
+
+    <Global.System.Configuration.UserScopedSettingAttribute()>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>
+    <Global.System.Configuration.DefaultSettingValueAttribute("True")>
+    Public Property AddErrorsHandlers() As Boolean
+        Get
+            Return CBool(Me("AddErrorsHandlers"))
+        End Get
+        Set(ByVal value As Boolean)
+            Me("AddErrorsHandlers") = value
+        End Set
+    End Property
+
+    <Global.System.Configuration.UserScopedSettingAttribute()>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>
+    <Global.System.Configuration.DefaultSettingValueAttribute("True")>
+    Public Property AddLinesNumbers() As Boolean
+        Get
+            Return CBool(Me("AddLinesNumbers"))
+        End Get
+        Set(ByVal value As Boolean)
+            Me("AddLinesNumbers") = value
+        End Set
+    End Property
 End Class
+
+Namespace My
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
+    Friend Module MySettingsProperty
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>
+        Friend ReadOnly Property Settings() As Global.OfficeProgrammingHelper.Settings
+            Get
+                Return Global.OfficeProgrammingHelper.Settings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

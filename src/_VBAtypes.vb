@@ -5,6 +5,16 @@ Option Strict On
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 
+<ClassInterface(ClassInterfaceType.AutoDual),
+ ComVisible(True),
+ Guid("AAA00961-AA05-AA92-AAAA-000000000204")>
+Public Class VBAText
+    <ComRegisterFunction>
+    Friend Shared Sub Register(ByVal t As Type)
+        RegistrationHelper.DeleteOldVersionKeys("AAA00961-AA05-AA92-AAAA-000000000204")
+    End Sub
+End Class
+
 ''' <summary>
 ''' Wraps System.IO.Directory for macros. Every member catches its own errors and reports them
 ''' through _ErrMsg instead of raising them to the macro.

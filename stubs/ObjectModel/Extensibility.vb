@@ -1,0 +1,23 @@
+' Stand-in for the VBA editor's / Office's Extensibility library: the add-in interface that the
+' hosts call, with only what the project's add-ins use.
+Namespace Extensibility
+
+    Public Enum ext_ConnectMode
+        ext_cm_Startup = 1
+        ext_cm_External = 2
+    End Enum
+
+    Public Enum ext_DisconnectMode
+        ext_dm_HostShutdown = 0
+        ext_dm_UserClosed = 1
+    End Enum
+
+    Public Interface IDTExtensibility2
+        Sub OnConnection(Application As Object, ConnectMode As ext_ConnectMode, AddInInst As Object, ByRef custom As Array)
+        Sub OnDisconnection(RemoveMode As ext_DisconnectMode, ByRef custom As Array)
+        Sub OnAddInsUpdate(ByRef custom As Array)
+        Sub OnStartupComplete(ByRef custom As Array)
+        Sub OnBeginShutdown(ByRef custom As Array)
+    End Interface
+
+End Namespace
