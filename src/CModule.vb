@@ -65,16 +65,14 @@ Friend Class CModule
             Dim NewText As String
             NewText = Indent(CodeModuleText)
 
-            If bShowMsg Then
-                ' Option Compare Text makes this comparison ignore case, so a case-only difference
-                ' reports "No Change".
-                If CodeModuleText = NewText Then
-                    MsgBox("No Change")
-                Else
-                    CodeModule.DeleteLines(1, CodeModule.CountOfLines)
-                    CodeModule.InsertLines(1, NewText)
-                    MsgBox("Done")
-                End If
+            ' Option Compare Text makes this comparison ignore case, so a case-only difference
+            ' reports "No Change".
+            If CodeModuleText = NewText Then
+                If bShowMsg Then MsgBox("No Change")
+            Else
+                CodeModule.DeleteLines(1, CodeModule.CountOfLines)
+                CodeModule.InsertLines(1, NewText)
+                If bShowMsg Then MsgBox("Done")
             End If
         Catch ex As System.Exception
             If ErrMsg(ex) Then Stop
@@ -106,7 +104,7 @@ Friend Class CModule
                 ' The piece after the last End line is usually blank and is skipped.
                 If String.IsNullOrWhiteSpace(Proc) Then Continue For
 
-                Dim Procedure As New CProcedure(CodeModule.Name, Proc)
+                Dim Procedure As New CProcedure(CodeModule?.Name, Proc)
                 Dim ProcCode As String = Procedure.Indent(TriState.UseDefault, EAdd.UseDefault)
 
                 If Not String.IsNullOrWhiteSpace(Proc) Then

@@ -411,6 +411,7 @@ Friend Class CProcedure
     ''' </summary>
     Public Function Indent(Optional AddErrorHander As TriState = TriState.UseDefault, Optional AddLinesNumbers As EAdd = EAdd.UseDefault) As String
         Try
+            If AddErrorHander = TriState.UseDefault Then AddErrorHander = If(My.Settings.AddErrorsHandlers, TriState.True, TriState.False)
             Dim AddLineNumbers As TriState = TriState.UseDefault
             Select Case AddLinesNumbers
                 Case EAdd.True

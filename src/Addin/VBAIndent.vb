@@ -191,7 +191,7 @@ Namespace Addin
           Optional ByVal AddLinesNumbers As EAdd = EAdd.UseDefault _
           ) As String
       Dim CurrentProcedure As New CProcedure("", ProcedureText)
-      Return CurrentProcedure.Indent(TriState.True, EAdd.UseDefault)
+      Return CurrentProcedure.Indent(AddErrorHander, AddLinesNumbers)
     End Function
 
     Private Sub IndentProcedure(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean)

@@ -92,12 +92,12 @@ Namespace Microsoft.Vbe.Interop
 
         ''' <summary>
         ''' Adds the module saved in FileName, named by its Attribute VB_Name line; Attribute lines
-        ''' are not part of the code.
+        ''' are not part of the code. The editor takes Windows paths.
         ''' </summary>
         Public Function Import(FileName As String) As VBComponent
             Dim Component As VBComponent = Add(vbext_ComponentType.vbext_ct_StdModule)
             Dim Code As New List(Of String)
-            For Each Line As String In IO.File.ReadAllLines(FileName)
+            For Each Line As String In IO.File.ReadAllLines(FileName.Replace("\"c, IO.Path.DirectorySeparatorChar))
                 Dim NameMatch As Match = Regex.Match(Line, "^Attribute VB_Name = ""(.+)""")
                 If NameMatch.Success Then
                     Component.Name = NameMatch.Groups(1).Value
