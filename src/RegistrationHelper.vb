@@ -58,18 +58,12 @@ Friend Class RegistrationHelper
             Dim ProgId As String = vType.GetProgId
             If String.IsNullOrEmpty(ProgId) Then Exit Sub
             Dim OwnKey As String = vGuid.ToString("B")
-            For Each vRegistryView As RegistryView In RegistryViews()
-                Using ClsidKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.ClassesRoot, vRegistryView).OpenSubKey("CLSID")
-                    If ClsidKey Is Nothing Then Continue For
-                    For Each KeyName As String In ClsidKey.GetSubKeyNames()
-                        If KeyName = OwnKey Then Continue For
-                        Using ProgIdKey As RegistryKey = ClsidKey.OpenSubKey(KeyName & "\ProgId")
-                            If ProgIdKey Is Nothing OrElse CStr(ProgIdKey.GetValue("")) <> ProgId Then Continue For
-                        End Using
-                        MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, "CLSID\" & KeyName)
-                    Next
-                End Using
-            Next
+            DeleteClsidKeys(Function(ClsidKey, KeyName)
+                                If KeyName = OwnKey Then Return False
+                                Using ProgIdKey As RegistryKey = ClsidKey.OpenSubKey(KeyName & "\ProgId")
+                                    Return ProgIdKey IsNot Nothing AndAlso CStr(ProgIdKey.GetValue("")) = ProgId
+                                End Using
+                            End Function)
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
         End Try
@@ -80,17 +74,25 @@ Friend Class RegistrationHelper
     ''' </summary>
     Public Shared Sub CleanOfficeProgrammingHelperCLSID()
         Try
-            For Each vRegistryView As RegistryView In RegistryViews()
-                Using ClsidKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.ClassesRoot, vRegistryView).OpenSubKey("CLSID")
-                    If ClsidKey Is Nothing Then Continue For
-                    For Each KeyName As String In ClsidKey.GetSubKeyNames()
-                        If KeyName.StartsWith("{" & Guid3, StringComparison.OrdinalIgnoreCase) Then MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, "CLSID\" & KeyName)
-                    Next
-                End Using
-            Next
+            DeleteClsidKeys(Function(ClsidKey, KeyName) KeyName.StartsWith("{" & Guid3, StringComparison.OrdinalIgnoreCase))
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Deletes, in every registry view, the keys under HKEY_CLASSES_ROOT\CLSID that Doomed picks by
+    ''' the CLSID key and the subkey's name.
+    ''' </summary>
+    Private Shared Sub DeleteClsidKeys(Doomed As Func(Of RegistryKey, String, Boolean))
+        For Each vRegistryView As RegistryView In RegistryViews()
+            Using ClsidKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.ClassesRoot, vRegistryView).OpenSubKey("CLSID")
+                If ClsidKey Is Nothing Then Continue For
+                For Each KeyName As String In ClsidKey.GetSubKeyNames()
+                    If Doomed(ClsidKey, KeyName) Then MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, "CLSID\" & KeyName)
+                Next
+            End Using
+        Next
     End Sub
 
     ''' <summary>

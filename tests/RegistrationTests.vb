@@ -44,7 +44,7 @@ Public Class RegistrationTests
                 Assert.Equal(OfficeSharedAddin.DisplayName, Key.GetValue("FriendlyName"))
             End Using
             Assert.True(Exists(Registry.CurrentUser, "Software\Microsoft\Office\Access\Addins\OfficeProgrammingHelper.OfficeSharedAddin"))
-            Assert.False(Exists(Registry.CurrentUser, "Software\Microsoft\Office\Outlook\Addins\OfficeProgrammingHelper.OfficeSharedAddin"))
+            Assert.False(Exists(Registry.CurrentUser, "Software\Microsoft\Office\Publisher\Addins\OfficeProgrammingHelper.OfficeSharedAddin"))
 
             Run("Unregister").WaitForExit()
             Assert.False(Exists(Registry.CurrentUser, VBEAddin))
@@ -62,6 +62,7 @@ Public Class RegistrationTests
 
     <Fact>
     Public Sub WithoutAdministratorRightsTheProgramOnlySaysRunAsAdmin()
+        Registry.CurrentUser.DeleteSubKeyTree(VBEAddin, False)
         Dim Program As Process = Run("/NoAdmin")
         Try
             Assert.False(Program.WaitForExit(3000))
