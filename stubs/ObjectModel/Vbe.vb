@@ -48,7 +48,6 @@ Namespace Microsoft.Vbe.Interop
     End Class
 
     Public Class Window
-        Public Property Caption As String
         Public Property Visible As Boolean
     End Class
 
@@ -58,7 +57,7 @@ Namespace Microsoft.Vbe.Interop
         ''' </summary>
         Public Function CreateToolWindow(AddInInst As AddIn, ProgId As String, Caption As String, GuidPosition As String, ByRef DocObj As Object) As Window
             DocObj = CreateObject(ProgId)
-            Return New Window With {.Caption = Caption}
+            Return New Window
         End Function
     End Class
 
@@ -71,12 +70,6 @@ Namespace Microsoft.Vbe.Interop
 
         Private ReadOnly Items As New List(Of VBComponent)
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
         ''' <summary>
         ''' A new module named Module1, Module2, ... (the first free name).
         ''' </summary>
@@ -85,7 +78,7 @@ Namespace Microsoft.Vbe.Interop
             While Items.Exists(Function(c) c.Name = "Module" & Number)
                 Number += 1
             End While
-            Dim Component As New VBComponent With {.Name = "Module" & Number, .Type = ComponentType}
+            Dim Component As New VBComponent With {.Name = "Module" & Number}
             Items.Add(Component)
             Return Component
         End Function
@@ -116,7 +109,6 @@ Namespace Microsoft.Vbe.Interop
 
     Public Class VBComponent
         Public Property Name As String
-        Public Property Type As vbext_ComponentType
         Public ReadOnly Property CodeModule As CodeModule
 
         Public Sub New()
