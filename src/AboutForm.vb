@@ -10,6 +10,7 @@ Friend Class AboutForm
         Me.Controls.Add(New Label With {
             .Dock = DockStyle.Fill,
             .Padding = New Padding(12),
+            .UseMnemonic = False,
             .Text = GetAssemblyTitle() & vbCrLf & "Version " & My.Application.Info.Version.ToString & vbCrLf & vbCrLf & GetAssemblyDescription()})
         Me.ClientSize = New Size(360, 140)
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
