@@ -44,12 +44,13 @@ Public Class CMolecularWeight
             'If the user has changed the case of one or more characters of an element, change it back.
             strFormula = Replace(strFormula, " ", "")
             ' Square and angle brackets become parentheses, so PATTERN2 needs only one grouping
-            ' form. A "-" then counts as a hydrate separator like ".".
+            ' form. A "-" or "·" then counts as a hydrate separator like ".".
             strFormula = Replace(strFormula, "[", "(")
             strFormula = Replace(strFormula, "<", "(")
             strFormula = Replace(strFormula, "]", ")")
             strFormula = Replace(strFormula, ">", ")")
             strFormula = Replace(strFormula, "-", ".")
+            strFormula = Replace(strFormula, "·", ".")
             strFormula = Replace(strFormula, " ", "")
             ' All-lowercase input is uppercased, so "h2o" becomes "H2O". Mixed-case input is left
             ' as typed.
@@ -70,9 +71,9 @@ Public Class CMolecularWeight
             Const PATTERN1 = "(?:^|\.|\,)(?<N>\d+\.?\d*)?(?<F>.+?)(?=\.|\,|$)"
             Dim rexSeparateCompounds As Regex = New Regex(PATTERN1)
             ' Symbol is one capital letter plus an optional lowercase letter, or a parenthesized
-            ' group that may contain an inner group. Characters matching neither alternative are
-            ' skipped by Matches, not reported.
-            Const PATTERN2 = "(?<Symbol>[A-Z][a-z]?|\([^()]*(?:\(.*\))?[^()]*\))(?<Count>\d+)?"
+            ' group whose inner groups are balanced (the "d" group counts the open ones).
+            ' Characters matching neither alternative are skipped by Matches, not reported.
+            Const PATTERN2 = "(?<Symbol>[A-Z][a-z]?|\((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\))(?<Count>\d+)?"
             Dim rexParseComponent As Regex = New Regex(PATTERN2)
             Dim matches1 = rexSeparateCompounds.Matches(strFormula)
             Dim MolecularWeight As Single
@@ -100,7 +101,7 @@ Public Class CMolecularWeight
                     SubTotal += Value
                 Next
                 ' A part without a multiplier counts once.
-                MolecularWeight += (If(String.IsNullOrEmpty(strN), 1, CSng(strN))) * SubTotal
+                MolecularWeight += (If(String.IsNullOrEmpty(strN), 1, CSng(Val(strN)))) * SubTotal
             Next
             Return MolecularWeight
         Catch ex As Exception

@@ -21,6 +21,8 @@ Public Class VBAClipboard
     Public Sub Ascii2Unicode()
         Try
             Dim Str As String = System.Windows.Forms.Clipboard.GetText(System.Windows.Forms.TextDataFormat.Text)
+            ' Without text on the clipboard there is nothing to convert, and what it holds stays.
+            If String.IsNullOrEmpty(Str) Then Exit Sub
             ' The ASCII bytes are read as UTF-16, so each pair of bytes becomes one character. For
             ' example, "AB" (0x41 0x42) becomes U+4241. Non-ASCII characters turn into "?" first.
             Dim result As String = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.ASCII.GetBytes(Str))
@@ -35,6 +37,7 @@ Public Class VBAClipboard
     Public Sub Unicode2Ascii()
         Try
             Dim Str As String = My.Computer.Clipboard.GetText(System.Windows.Forms.TextDataFormat.UnicodeText)
+            If String.IsNullOrEmpty(Str) Then Exit Sub
             ' Each character gives two little-endian bytes that are read as ASCII, so "A" becomes
             ' "A" followed by a NUL character. Bytes above 127 become "?".
             Dim result As String = System.Text.Encoding.ASCII.GetString(System.Text.Encoding.Unicode.GetBytes(Str))

@@ -68,12 +68,10 @@ Imports Microsoft.VisualBasic
     ''' </summary>
     Private Function FromFile(ByVal sFile As String) As Color
         Try
-            Dim vImg As Image
-            Dim VBmp As Bitmap
-            vImg = Image.FromFile(sFile)
-            VBmp = New Bitmap(vImg)
-            VBmp = ResizeImg(VBmp, New Size(1, 1))
-            Return VBmp.GetPixel(0, 0)
+            ' Each image is disposed, which also releases the file.
+            Using vImg As Image = Image.FromFile(sFile), VBmp As New Bitmap(vImg), vPixel As Bitmap = ResizeImg(VBmp, New Size(1, 1))
+                Return vPixel.GetPixel(0, 0)
+            End Using
         Catch ex As System.Exception
             If ErrMsg(ex) Then Stop
             Return Nothing
@@ -84,15 +82,16 @@ Imports Microsoft.VisualBasic
         Try
 
             Dim vNewBitmap As New Bitmap(vNewSize.Width, vNewSize.Height)
-            Dim vGr As Graphics = Graphics.FromImage(vNewBitmap)
+            Using vGr As Graphics = Graphics.FromImage(vNewBitmap)
 
-            ' These settings choose how the source is blended when it is shrunk to the target
-            ' size.
-            vGr.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-            vGr.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
-            vGr.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
+                ' These settings choose how the source is blended when it is shrunk to the target
+                ' size.
+                vGr.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+                vGr.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
+                vGr.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
 
-            vGr.DrawImage(vBitmap, 0, 0, vNewBitmap.Width, vNewBitmap.Height)
+                vGr.DrawImage(vBitmap, 0, 0, vNewBitmap.Width, vNewBitmap.Height)
+            End Using
             Return vNewBitmap
         Catch vEx As Exception
             If ErrMsg(vEx) Then Stop

@@ -206,6 +206,8 @@ ErrorHandler:
                 For i = (L + 1) To Len(PartSymbol)
 24:                 S = Mid(PartSymbol, i, 1)
 25:                 If Not IsNumeric(S) Then
+                        ' The group ends at its last count digit, before the next atom.
+                        i = i - 1
                         Exit For
                     End If
                 Next
@@ -412,7 +414,7 @@ ErrorHandler:
 15:     If i = 1 Then
 16:         GetPartCount = 1
         Else
-17:         GetPartCount = CSng(Left(Part, i - 1))
+17:         GetPartCount = CSng(Val(Left(Part, i - 1)))
         End If
 
         Exit Function

@@ -127,13 +127,13 @@ Imports Microsoft.VisualBasic
     ''' <param name="nDay">Dia</param>
     Public Sub DateFix(ByRef nYear As Integer, ByRef nMonth As Integer, ByRef nDay As Integer)
         ' Each adjustment runs at most once, so only offsets within one month are corrected.
-        ' For example, (2024, 1, 0) becomes (2023, 12, 30), and (2023, 12, 32) becomes (2024,
+        ' For example, (2024, 1, 0) becomes (2023, 12, 31), and (2023, 12, 32) becomes (2024,
         ' 1, 1).
         Try
-            ' A day below 1 borrows 30 days whatever the previous month's length.
+            ' A day below 1 borrows the previous month's days; before January that is December's 31.
             If nDay < 1 Then 'BACKWARDS A PARTIR DO DIA 1
                 nMonth = nMonth - 1
-                nDay = nDay + 30
+                nDay = nDay + If(nMonth < 1, 31, Date.DaysInMonth(nYear, nMonth))
             End If
 
             If nMonth < 1 Then

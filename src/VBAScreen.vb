@@ -31,8 +31,10 @@ Public Class VBAScreen
 
     Public Function TwipsPerPixelX() As Single
         Try
-            ' 15 holds at 96 DPI: 1440 / 96 = 15. Other DPI settings give other ratios.
-            Return 15   '24inch display
+            ' 1440 twips per inch over the display's pixels per inch: 15 at 96 DPI.
+            Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+                Return 1440 / g.DpiX
+            End Using
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
             Return 0
@@ -41,7 +43,9 @@ Public Class VBAScreen
 
     Public Function TwipsPerPixelY() As Single
         Try
-            Return 15   '24inch display
+            Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+                Return 1440 / g.DpiY
+            End Using
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
             Return 0

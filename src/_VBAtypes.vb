@@ -112,11 +112,14 @@ Public Class VBAFile
             ' Lowercasing first lets "FILE:/" match as well.
             If Not Url.ToLower.StartsWith("file:/") Then Return Url
 
+            ' Escapes such as %20 are decoded.
             If Url Like "file://localhost/*" Then
-                Return Url.Substring("file://localhost/".Length).TrimStart("/"c).Replace("/", "\")
+                Return Uri.UnescapeDataString(Url.Substring("file://localhost/".Length).TrimStart("/"c).Replace("/", "\"))
             End If
+            ' A host name after two slashes, as in "file://server/share", names a network share.
+            If Url.Substring("file:".Length) Like "//[!/][!:]*" Then Return Uri.UnescapeDataString("\\" & Url.Substring("file://".Length).Replace("/", "\"))
 
-            Return Url.Substring("file:".Length).TrimStart("/"c).Replace("/", "\")
+            Return Uri.UnescapeDataString(Url.Substring("file:".Length).TrimStart("/"c).Replace("/", "\"))
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
             Return ""

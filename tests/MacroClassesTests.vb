@@ -16,6 +16,11 @@ Public Class MacroClassesTests
         Assert.IsType(Of VBAText)(NP.Text)
         NP.Clipboard.SetText("clip")
         Assert.Equal("clip", NP.Clipboard.GetText())
+        Using Picture As New Bitmap(2, 2)
+            Clipboard.SetImage(Picture)
+            NP.Clipboard.Ascii2Unicode()
+            Assert.True(Clipboard.ContainsImage())
+        End Using
         Dim Seen = Answer({DialogResult.OK})
         NP.About()
         Assert.Equal("This Application is by:" & vbCrLf & "ObbeTro", Seen(1))
@@ -35,6 +40,8 @@ Public Class MacroClassesTests
         Assert.Equal("C:\Docs\a.txt", File.GetLocalPathFromUrl("file:///C:/Docs/a.txt"))
         Assert.Equal("Docs\a.txt", File.GetLocalPathFromUrl("file://localhost/Docs/a.txt"))
         Assert.Equal("C:\Docs", File.GetLocalPathFromUrl("C:\Docs"))
+        Assert.Equal("C:\My Docs\a.txt", File.GetLocalPathFromUrl("file:///C:/My%20Docs/a.txt"))
+        Assert.Equal("\\server\share\a.txt", File.GetLocalPathFromUrl("file://server/share/a.txt"))
     End Sub
 
     <Fact>
@@ -70,7 +77,7 @@ Public Class MacroClassesTests
     <Fact>
     Public Sub DateFixMovesDaysIntoTheNeighbouringMonth()
         Dim SQL As Object = CreateObject("OfficeProgrammingHelper.VBASQL")
-        For Each Case_ In {({2024, 1, 0}, {2023, 12, 30}), ({2023, 12, 32}, {2024, 1, 1}), ({2024, 2, 30}, {2024, 3, 1}), ({2023, 2, 29}, {2023, 3, 1})}
+        For Each Case_ In {({2024, 1, 0}, {2023, 12, 31}), ({2023, 3, 0}, {2023, 2, 28}), ({2023, 12, 32}, {2024, 1, 1}), ({2024, 2, 30}, {2024, 3, 1}), ({2023, 2, 29}, {2023, 3, 1})}
             Dim Y As Integer = Case_.Item1(0), M As Integer = Case_.Item1(1), D As Integer = Case_.Item1(2)
             SQL.DateFix(Y, M, D)
             Assert.Equal(Case_.Item2, {Y, M, D})
@@ -84,8 +91,17 @@ Public Class MacroClassesTests
         Assert.Equal(18.015, Weight.MolecularWeight("h2o"), 2)
         Assert.Equal(777, CInt(Weight.MolecularMass("Co3[Fe(CN)6]2.4NH3.6H2O")))
         Assert.Equal(0F, Weight.MW("H2Hh"))
+        Assert.Equal(132.14, Weight.MW("(NH4)2SO4"), 2)
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(157.01, Weight.MW("Na2CO3.1.5H2O2"), 2)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
         Dim Mass As New CMolecularWeight
         Assert.Equal(249.686, Mass.GetMass("CuSO4.5H2O"), 2)
+        Assert.Equal(453.33, Mass.GetMass("(NH4)Al(SO4)2·12H2O"), 2)
         Assert.Equal(100.087, Mass.GetMass("CaCo3"), 2)
         Assert.Equal(0F, Mass.GetMass("Xx2"))
     End Sub
