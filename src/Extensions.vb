@@ -190,7 +190,7 @@ Module Extensions
             If iPos < 0 Then
                 Return val
             Else
-                Return val.Substring(0, iPos - 1)
+                Return val.Substring(0, iPos)
             End If
 
         Catch ex As Exception

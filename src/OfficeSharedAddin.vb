@@ -144,7 +144,7 @@ Public Class OfficeSharedAddin
             Dim vProgId As String = t.GetProgId
             If String.IsNullOrEmpty(vProgId) Then vProgId = GetType(VBAIndent).FullName
             '
-            MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, String.Format("CLSID\{0}", Guid))
+            MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, String.Format("CLSID\{{{0}}}", Guid))
             '
             MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, vProgId)
             '

@@ -495,7 +495,7 @@ Namespace Addin
         Dim ProgId As String = t.GetProgId()
         ' Falls back to the class name so the same keys are found as at registration.
         If String.IsNullOrEmpty(ProgId) Then ProgId = GetType(VBAIndent).FullName
-        MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, $"CLSID\{Guid}")
+        MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, $"CLSID\{{{Guid}}}")
         MRegistry.DeleteSubKeyEx(RegistryHive.ClassesRoot, ProgId)
         MRegistry.DeleteSubKeyEx(RegistryHive.CurrentUser, "Software\Microsoft\VBA\VBE\6.0\Addins64\" & ProgId)
         MRegistry.DeleteSubKeyEx(RegistryHive.CurrentUser, "Software\Microsoft\VBA\VBE\6.0\Addins\" & ProgId)
