@@ -42,7 +42,7 @@ Friend Class CModule
                 GetProcNames.Add(Me.CodeModule.Name & "." & ProcName)
                 ' The loop resumes after this procedure's lines, so each procedure is visited
                 ' once.
-                i = lProcStartLine + lProcCountLines + 1
+                i = lProcStartLine + lProcCountLines
             Loop
         End With
     End Function
@@ -212,7 +212,7 @@ Friend Class CModule
                 Dim lProcStartLine As Integer = .ProcStartLine(ProcName, ProcKind)
                 Dim lProcCountLines As Integer = .ProcCountLines(ProcName, ProcKind)
 
-                i = lProcStartLine + lProcCountLines + 1
+                i = lProcStartLine + lProcCountLines
             Loop
         End With
         Return iProcedures

@@ -431,6 +431,8 @@ Friend Class CProcedure
 
             End Select
 
+            If String.IsNullOrWhiteSpace(Me.OriginalText) Then Return Me.OriginalText
+
             ' The body starts at two tab stops only for 90 or more statements, a tab width of
             ' at least 3 and line numbering on; otherwise it starts at one.
             If Me.Statements.Count < 90 OrElse
@@ -440,8 +442,6 @@ Friend Class CProcedure
             Else
                 StartTaps = 2
             End If
-
-            If String.IsNullOrWhiteSpace(Me.OriginalText) Then Return Me.OriginalText
 
             ' Text with no declaration, name or End is treated as loose code. This overwrites
             ' Statements with trimmed lines, which the Changed properties then compare
@@ -842,7 +842,7 @@ Friend Class CProcedure
             ' so only spaces are returned.
             If CurrentLineNumber > 0 Then
                 Dim sLineNumber As String = Trim(CStr(CurrentLineNumber)) & If(My.Settings.AddColons, ":", "")
-                Return sLineNumber & Space((Me.TabWidth * CurrentPreCodeTabs) - Len(sLineNumber))
+                Return sLineNumber & Space(Math.Max(1, (Me.TabWidth * CurrentPreCodeTabs) - Len(sLineNumber)))
             End If
             Return Space(CurrentPreCodeTabs * Me.TabWidth)
 

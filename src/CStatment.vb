@@ -24,7 +24,7 @@ Class CStatment
 
             ''https://docs.microsoft.com/en-us/dotnet/visual-basic/language-reference/modifiers/
             RegexOpt = GetRegexOpt(System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            EnumOrTypeDef = New Regex("^\s*(Public |Private |Friend |Static )*(Type|Enum)", RegexOpt)
+            EnumOrTypeDef = New Regex("^\s*(Public |Private |Friend |Static )*(Type|Enum)\b", RegexOpt)
             EnumOrTypeEnd = New Regex("^\s*End (Type|Enum)", RegexOpt)
 
             Dim Ropt As RegexOptions = If(My.Settings.CompileRegex, RegexOptions.Compiled, 0)

@@ -194,6 +194,7 @@ Public Class OfficeSharedAddin
         ' Reading VBE may throw in some hosts, and that case is treated as having no editor, so
         ' nothing is done.
         Try
+            Connected = False
             If Application Is Nothing OrElse _VBAAddin Is Nothing Then Return
             Dim VB As Object = Nothing
             Try
@@ -209,8 +210,8 @@ Public Class OfficeSharedAddin
     End Sub
     '
     Public Sub OnConnection(vApplication As Object, ConnectMode As ext_ConnectMode, addInInst As Object, ByRef custom As Array) Implements IDTExtensibility2.OnConnection
-        ' Connected is Shared, so a second connection in the same process is ignored. A Nothing
-        ' application is reported but still counts as connected.
+        ' Connected is Shared, so a second connection in the same process is ignored until the
+        ' first disconnects. A Nothing application is reported but still counts as connected.
         If Not Connected Then
             Connected = True
             Try

@@ -18,8 +18,6 @@ Friend Class Editor
         Next
         If Modules.Length > 0 Then VBE.ActiveCodePane = [Module](1).CodePane
         VBE.Addins.Add(New Microsoft.Vbe.Interop.AddIn)
-        ' The add-in connects once in a process; each test stands for a new editor process.
-        GetType(OfficeProgrammingHelper.Addin.VBAIndent).GetField("Connected", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
         CType(Addin, IDTExtensibility2).OnConnection(VBE, ext_ConnectMode.ext_cm_Startup, VBE.Addins(0), Nothing)
     End Sub
 

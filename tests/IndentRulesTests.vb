@@ -16,6 +16,12 @@ Public Class IndentRulesTests
     End Sub
 
     <Fact>
+    Public Sub OnlyATypeOrEnumBlockInTheDeclarationsIndentsItsMembers()
+        Assert.Equal("Private Type Point|    X As Long|End Type|Private TypeCount As Long|Private Total As Long|Sub A()|    x = 1|End Sub",
+                     Indent("Private Type Point|X As Long|End Type|Private TypeCount As Long|Private Total As Long|Sub A()|x = 1|End Sub", TriState.False, EAdd.False))
+    End Sub
+
+    <Fact>
     Public Sub AnOwnErrorHandlingOrANumberedGoToKeepsTheHandlerOut()
         Assert.Equal("Sub A()|    On Error Resume Next|1   x = 1|End Sub", Indent("Sub A()|On Error Resume Next|x = 1|End Sub"))
         Assert.Equal("Sub A() 'NEH|1   x = 1|End Sub", Indent("Sub A() 'NEH|x = 1|End Sub"))

@@ -8,17 +8,24 @@ Public Class OfficeSharedAddinTests
     ''' </summary>
     Private Function Connect(Name As String) As OfficeSharedAddin
         Dim Addin As New OfficeSharedAddin
-        ' The add-in connects once in a process; each call stands for a new Office process.
-        GetType(OfficeSharedAddin).GetField("Connected", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
         CType(Addin, IDTExtensibility2).OnConnection(New OfficeApplication(Name), ext_ConnectMode.ext_cm_Startup, Nothing, Nothing)
         Return Addin
     End Function
+
+    ''' <summary>
+    ''' Disconnects the add-in as Office does when it closes, so that the next one connects.
+    ''' </summary>
+    Private Sub Disconnect(Addin As OfficeSharedAddin)
+        CType(Addin, IDTExtensibility2).OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, Nothing)
+    End Sub
 
     <Fact>
     Public Sub GetCustomUIPutsTheButtonOnTheTabThatFitsTheHost()
         Assert.Equal("", New OfficeSharedAddin().GetCustomUI(""))
         For Each Host In {("Microsoft Access", "TabHomeAccess"), ("Outlook", "TabAddIns"), ("Microsoft Excel", "TabHome")}
-            Dim CustomUI = XDocument.Parse(Connect(Host.Item1).GetCustomUI(""))
+            Dim Addin = Connect(Host.Item1)
+            Dim CustomUI = XDocument.Parse(Addin.GetCustomUI(""))
+            Disconnect(Addin)
             Dim Tab = CustomUI.Descendants().Single(Function(e) e.Name.LocalName = "tab")
             Assert.Equal(Host.Item2, Tab.Attribute("idMso").Value)
             Assert.Equal("OpenVBAEditor", Tab.Descendants().Single(Function(e) e.Name.LocalName = "button").Attribute("onAction").Value)
@@ -31,9 +38,11 @@ Public Class OfficeSharedAddinTests
         Access.OpenVBAEditor(Nothing)
         Access.OpenVBAEditor(New RibbonControl("VBAEH"))
         Assert.Equal({"RunCommand 525"}, CType(Instance(Access), OfficeApplication).Asked)
+        Disconnect(Access)
         Dim Word = Connect("Microsoft Word")
         Word.OpenVBAEditor(New RibbonControl("VBAEH"))
         Assert.Equal({"ShowVisualBasicEditor = True"}, CType(Instance(Word), OfficeApplication).Asked)
+        Disconnect(Word)
     End Sub
 
     Private Function Instance(Addin As OfficeSharedAddin) As Object

@@ -1,3 +1,4 @@
+Imports Extensibility
 Imports Microsoft.Office.Core
 Imports Microsoft.Vbe.Interop
 Imports OfficeProgrammingHelper
@@ -40,6 +41,11 @@ Public Class VBAIndentTests
         Editor.Dispose()
         Assert.Equal({"Indent"}, Editor.Captions("Edit"))
         Assert.Equal({"Add-In Manager..."}, Editor.Captions("Add-Ins"))
+        ' Loaded again in the same editor, a new instance puts its buttons back.
+        Dim Again As IDTExtensibility2 = New Addin.VBAIndent
+        Again.OnConnection(Editor.VBE, ext_ConnectMode.ext_cm_Startup, Editor.VBE.Addins(0), Nothing)
+        Assert.Equal({"Indent", "Indent Procedure", "Indent Module", "Auto Indent"}, Editor.Captions("Edit"))
+        Again.OnDisconnection(ext_DisconnectMode.ext_dm_UserClosed, Nothing)
     End Sub
 
     <Fact>

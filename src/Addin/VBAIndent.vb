@@ -280,9 +280,8 @@ Namespace Addin
       For i As Integer = 0 To 2
         Try
           ProcStartLines(i) = CodeModule.ProcStartLine(ProcedureName, ProcedureKindTypes(i))
-          ' A start on or below the caret keeps distance MaxValue. It can still be picked by the
-          ' tie rule below.
-          If SelectionStart > ProcStartLines(i) Then Distance(i) = SelectionStart - ProcStartLines(i)
+          ' A start below the caret keeps distance MaxValue, as a failed probe does.
+          If SelectionStart >= ProcStartLines(i) Then Distance(i) = SelectionStart - ProcStartLines(i)
         Catch
         End Try
       Next
@@ -366,7 +365,7 @@ Namespace Addin
             sb.Append(NewProcedureLines(i))
           End If
         Next
-        CodeModule.InsertLines(SelectionStart + ProcCountLines, sb.ToString)
+        CodeModule.InsertLines(StartLine + ProcCountLines, sb.ToString)
         Try
           CodePane.SetSelection(SelectionStart, StartColumn, SelectionStart, StartColumn)
         Catch
@@ -417,8 +416,8 @@ Namespace Addin
 
     ''' <summary>
     ''' Runs on a thread-pool timer. The timer is switched off on entry so a slow pass cannot
-    ''' overlap the next tick, and every exit path below switches it back on. A failed tick only
-    ''' logs, so auto-indent keeps polling.
+    ''' overlap the next tick, and every exit path below switches it back on while the add-in is
+    ''' connected. A failed tick only logs, so auto-indent keeps polling.
     ''' </summary>
     Private Sub HookTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles HookTimer.Elapsed
       Static LastCodePane As Microsoft.Vbe.Interop.CodePane
@@ -432,15 +431,15 @@ Namespace Addin
           LastCodeModuleCountOfLines = -1
           LastCodeModule = Nothing
           LastCodePane = Nothing
-          HookTimer.Enabled = True : Exit Sub
+          HookTimer.Enabled = Connected : Exit Sub
         End If
-        If Not My.Settings.AutoIndent Then HookTimer.Enabled = True : Exit Sub
+        If Not My.Settings.AutoIndent Then HookTimer.Enabled = Connected : Exit Sub
         Dim CodePane As Microsoft.Vbe.Interop.CodePane = Nothing
         Try
           CodePane = VBEApplication?.ActiveCodePane
         Catch
         End Try
-        If CodePane Is Nothing Then HookTimer.Enabled = True : Exit Sub
+        If CodePane Is Nothing Then HookTimer.Enabled = Connected : Exit Sub
         Dim CodeModule As Microsoft.Vbe.Interop.CodeModule = CodePane?.CodeModule
         Dim CodeModuleCountOfLines As Integer = If(CodeModule?.CountOfLines, -1)
         Dim SelStartLine As Integer = -1
@@ -454,7 +453,7 @@ Namespace Addin
           LastCodeModuleCountOfLines = -1
           LastCodeModule = CodeModule
           LastCodePane = CodePane
-          HookTimer.Enabled = True : Exit Sub
+          HookTimer.Enabled = Connected : Exit Sub
         End If
         Dim SelStartColumn As Integer
         CodePane.GetSelection(SelStartLine, SelStartColumn, Nothing, Nothing)
@@ -470,7 +469,7 @@ Namespace Addin
           LastCodeModuleCountOfLines = CodeModuleCountOfLines
           LastCodeModule = CodeModule
           LastCodePane = CodePane
-          HookTimer.Enabled = True : Exit Sub
+          HookTimer.Enabled = Connected : Exit Sub
         End If
         IndentProcedureLines()
         ' Re-reads caret and line count after indenting, so the add-in's own edits are not seen as
@@ -484,7 +483,7 @@ Namespace Addin
       Catch ex As Exception
         ErrMsg(ex)
       End Try
-      HookTimer.Enabled = True
+      HookTimer.Enabled = Connected
     End Sub
 
 
@@ -748,8 +747,8 @@ Namespace Addin
 
     Public Sub OnConnection(ByVal vApplication As Object, ByVal ConnectMode As ext_ConnectMode, ByVal addInInst As Object, ByRef custom As System.Array) Implements IDTExtensibility2.OnConnection
       Try
-        ' The flag is shared by all instances, so only the first connection in the process builds
-        ' buttons, starts the timer and creates the tool window.
+        ' The flag is shared by all instances, so only one connection at a time in the process
+        ' builds buttons, starts the timer and creates the tool window.
         If Connected Then Exit Sub
         Connected = True
         VBEApplication = CType(vApplication, Microsoft.Vbe.Interop.VBE)
@@ -809,6 +808,7 @@ Namespace Addin
       Dim CurrentButtonIndex As Integer
       Try
         ' The timer stops first, so no auto-indent tick touches the editor during teardown.
+        Connected = False
         HookTimer.Enabled = False
         If VBEApplication Is Nothing Then Exit Sub
         If MenuBarControls Is Nothing Then GetMenuAndToolsBar()
