@@ -243,10 +243,10 @@ Friend Class CProcedure
     Private Function GetLinesCount(Text As String) As Integer
         Try
             If String.IsNullOrWhiteSpace(Text) Then Return 1
-            Dim LineContinuation As MatchCollection = CStatment.LinesSplitRegex.Matches(Text)
-            If LineContinuation Is Nothing OrElse LineContinuation.Count = 0 Then Return 1
+            Dim LineBreaks As MatchCollection = CStatment.LinesSplitRegex.Matches(Text)
+            If LineBreaks Is Nothing OrElse LineBreaks.Count = 0 Then Return 1
 
-            Return LineContinuation.Count + 1
+            Return LineBreaks.Count + 1
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
         End Try
@@ -380,13 +380,13 @@ Friend Class CProcedure
     ''' </summary>
     Public Function GetProcedureText() As String
         Try
-            Dim sbText As New List(Of String)
-            sbText.AddRange(Me.Header)
-            sbText.Add(Me.Deffention)
-            sbText.AddRange(Me._BodyStatements)
-            sbText.Add(Me.Ender)
-            sbText.AddRange(Me.Footer)
-            Return Join(sbText.ToArray(), vbNewLine)
+            Dim ProcedureStatements As New List(Of String)
+            ProcedureStatements.AddRange(Me.Header)
+            ProcedureStatements.Add(Me.Deffention)
+            ProcedureStatements.AddRange(Me._BodyStatements)
+            ProcedureStatements.Add(Me.Ender)
+            ProcedureStatements.AddRange(Me.Footer)
+            Return Join(ProcedureStatements.ToArray(), vbNewLine)
 
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
@@ -792,9 +792,9 @@ Friend Class CProcedure
             ' and "Debug.Assert" gives "Assert". "End " and "On " stay attached, giving "End
             ' If" and "On Error".
             Static MainKeywordRegex As New Regex("^(?<Call>Call )?\.?([_A-Za-z]\w*\.)*(?<KeyWord>REM\b|\#|'|(End |On )?[_A-Za-z]\w*)?.*$", RegexOpt)
-            Dim md = MainKeywordRegex.Replace(TinyStatement, "${KeyWord}", RegexOpt)
-            If md Is Nothing Then md = ""
-            Return md
+            Dim MainKeyword = MainKeywordRegex.Replace(TinyStatement, "${KeyWord}", RegexOpt)
+            If MainKeyword Is Nothing Then MainKeyword = ""
+            Return MainKeyword
 
         Catch ex As Exception
             If ErrMsg(ex) Then Stop

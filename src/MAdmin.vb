@@ -50,8 +50,8 @@ Module MAdmin
                 gIsAdmin = True
                 Return True
             End If
-            Dim Index As WindowsIdentity = WindowsIdentity.GetCurrent()
-            Dim Principal As WindowsPrincipal = New WindowsPrincipal(Index)
+            Dim Identity As WindowsIdentity = WindowsIdentity.GetCurrent()
+            Dim Principal As WindowsPrincipal = New WindowsPrincipal(Identity)
             If Principal.IsInRole(WindowsBuiltInRole.Administrator) Then
                 gIsAdmin = True
                 Return True

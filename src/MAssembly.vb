@@ -4,7 +4,7 @@ Imports System.Reflection
 <Assembly: AssemblyDescription(MAssembly.AssemblyDescription)>
 
 Module MAssembly
-    Public Const Guid3 As String = "AAA00961-AA05-AA92-AAAA-000000000"
+    Public Const GuidPrefix As String = "AAA00961-AA05-AA92-AAAA-000000000"
 
     Public Const AssemblyTitle As String = "Office Programming Helper Indent VB Code"
     Public Const AssemblyDescription As String = "Office Programming Helper Indent VB Code, add lines numbers & errors handlers, expose some .Net features"

@@ -70,11 +70,11 @@ Friend Class RegistrationHelper
     End Sub
 
     ''' <summary>
-    ''' Deletes the CLSID keys of this library's Guid series (MAssembly.Guid3).
+    ''' Deletes the CLSID keys of this library's Guid series (MAssembly.GuidPrefix).
     ''' </summary>
     Public Shared Sub CleanOfficeProgrammingHelperCLSID()
         Try
-            DeleteClsidKeys(Function(ClsidKey, KeyName) KeyName.StartsWith("{" & Guid3, StringComparison.OrdinalIgnoreCase))
+            DeleteClsidKeys(Function(ClsidKey, KeyName) KeyName.StartsWith("{" & GuidPrefix, StringComparison.OrdinalIgnoreCase))
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
         End Try

@@ -286,15 +286,15 @@ Namespace Addin
         End Try
       Next
       Dim MinDistance As Integer = Distance.Min
-      Dim lMinDistance As Integer
+      Dim MinDistanceIndex As Integer
       ' On equal distances the later entry wins, in the order Get, Set, Let.
       For i As Integer = 0 To 2
-        If Distance(i) = MinDistance Then lMinDistance = i
+        If Distance(i) = MinDistance Then MinDistanceIndex = i
       Next
       ' Every probe failed, so there is no start line to return.
-      If ProcStartLines(lMinDistance) <> Int32.MaxValue Then
-        ProcedureKind = ProcedureKindTypes(lMinDistance)
-        Return ProcStartLines(lMinDistance)
+      If ProcStartLines(MinDistanceIndex) <> Int32.MaxValue Then
+        ProcedureKind = ProcedureKindTypes(MinDistanceIndex)
+        Return ProcStartLines(MinDistanceIndex)
       End If
       Return -1
     End Function
