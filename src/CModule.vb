@@ -25,10 +25,7 @@ Friend Class CModule
 
             'Get additional procedure information
             Dim lProcStartLine As Integer = .ProcStartLine(ProcName, ProcKind)
-            Dim lProcBodyLine As Integer = .ProcBodyLine(ProcName, ProcKind)
             Dim lProcCountLines As Integer = .ProcCountLines(ProcName, ProcKind)
-            Dim lOffset As Integer = lProcCountLines - (lProcBodyLine - lProcStartLine)
-            Dim ProcText As String = Trim(.Lines(lProcBodyLine, 1))
                 ' Property accessors share one name, so the kind is appended to give one entry per
                 ' accessor. Subs and Functions stay bare.
                 Select Case ProcKind
@@ -82,7 +79,6 @@ Friend Class CModule
     Friend Function Indent() As String
         If CodeModule Is Nothing Then Return ""
 
-        Dim Name = CodeModule.Name
         Dim CodeModuleText As String = GetText()
         Return Indent(CodeModuleText)
     End Function

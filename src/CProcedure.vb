@@ -263,7 +263,6 @@ Friend Class CProcedure
         ' line number such as "10: End" at the start of a line is not split.
         Static InLineEndRegex As New Regex("([^\s:0-9] *\d*) *: *End\b", RegexOptions.IgnoreCase)
         If InLineEndRegex.IsMatch(ProcedureText) Then
-            Dim Test = InLineEndRegex.Match(ProcedureText)
             Return InLineEndRegex.Replace(ProcedureText, "$1" & vbNewLine & "   End ")
         End If
 
@@ -523,8 +522,6 @@ Friend Class CProcedure
             Dim TinyDebugPrintStatement = "Debug.Print " & TextErrorMsg
             Dim LittleDebugPrintStatement = Space(TabWidth * StartTaps) & TinyDebugPrintStatement
 
-            CStatment.GetRegexOpt(RegexOptions.None)
-
 
             '##################################
             Dim LineNumber As Integer = 1
@@ -725,7 +722,6 @@ Friend Class CProcedure
             ' an Exit, the label, Debug.Print, Debug.Assert False and MsgBox are appended;
             ' otherwise only the missing pieces are added.
             If AddErrorHander <> TriState.False Then
-                Dim OnErrorGoToIndex As Integer = IndexOfStartsWith(OnErrorGoTo, 0)
                 Add(PreSpaces(StartTaps) & OnErrorGoTo, OnErrorGoTo, "", True)
                 If IndexOfStartsWith(CurrentErrorHandler & ":") < 0 Then
                     Dim FoundExit = False

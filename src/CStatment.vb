@@ -120,7 +120,7 @@ Class CStatment
                 If String.IsNullOrWhiteSpace(RawLines(i)) OrElse i = RawLines.Length - 1 OrElse Not IsContinuation(RawLines(i)) Then
                     'last line
                     If String.IsNullOrWhiteSpace(curString) Then
-                        Lines.Add(RawLines(i) & "")
+                        Lines.Add(RawLines(i))
                     Else
                         curString &= vbCrLf & RawLines(i)
                         Lines.Add(curString)

@@ -66,9 +66,7 @@ Module Extensions
             Dim ClassAddinAttributes = aAttributes.OfType(Of Addin.ClassAddinAttribute)()
             If If(ClassAddinAttributes?.Count, 0) = 0 Then Return {}
 
-            For Each vAttibute In ClassAddinAttributes
-                Dim ClassAddinAttribute As Addin.ClassAddinAttribute = vAttibute
-
+            For Each ClassAddinAttribute As Addin.ClassAddinAttribute In ClassAddinAttributes
 
                 ' Group values expand to the lists in RegistrationHelper. VBAx64 also adds VBAx86,
                 ' so one attribute covers both bitnesses. Overlapping attributes can produce

@@ -6,8 +6,7 @@ Friend Module MRegistry
 
         Try
             Dim vRegistryKey As RegistryKey = RegistryKey.OpenBaseKey(vRegistryHive, vRegistryView)
-            Dim vResult As RegistryKey = vRegistryKey.CreateSubKey(Key)
-            Return vResult
+            Return vRegistryKey.CreateSubKey(Key)
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
         End Try

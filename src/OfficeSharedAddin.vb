@@ -202,7 +202,6 @@ Public Class OfficeSharedAddin
             Catch
             End Try
             If VB Is Nothing Then Return
-            Dim VBEditor As VBE = CType(VB, VBE)
             If Application.VBE.Addins.Count = 0 Then _VBAAddin.OnDisconnection()
         Catch ex As Exception
             _ErrMsg.ErrMsg(ex)

@@ -60,8 +60,7 @@ Public Class VBAClipboard
         Try
             ' EFormat is cast by numeric value, so its members must match the TextDataFormat
             ' values.
-            Dim temp As System.Windows.Forms.TextDataFormat = CType(TextDataFormat, System.Windows.Forms.TextDataFormat)
-            Return System.Windows.Forms.Clipboard.GetText(temp)
+            Return System.Windows.Forms.Clipboard.GetText(CType(TextDataFormat, System.Windows.Forms.TextDataFormat))
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
             Return ""
@@ -70,9 +69,8 @@ Public Class VBAClipboard
 
     Public Sub SetText(ByVal sText As String, Optional ByVal TextDataFormat As EFormat = EFormat.Text)
         Try
-            Dim temp As System.Windows.Forms.TextDataFormat = CType(TextDataFormat, System.Windows.Forms.TextDataFormat)
             ' SetText throws on null or empty text; that error is reported, not raised.
-            System.Windows.Forms.Clipboard.SetText(sText, temp)
+            System.Windows.Forms.Clipboard.SetText(sText, CType(TextDataFormat, System.Windows.Forms.TextDataFormat))
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
         End Try

@@ -105,8 +105,7 @@ Imports Microsoft.VisualBasic
     ''' </summary>
     Public Function GetBrightness(ByVal R As Byte, ByVal G As Byte, ByVal B As Byte) As Single
         Try
-            Dim Cor = Color.FromArgb(255, R, G, B)
-            Return Cor.GetBrightness
+            Return Color.FromArgb(255, R, G, B).GetBrightness
         Catch ex As System.Exception
             If ErrMsg(ex) Then Stop
             Return Nothing
@@ -133,9 +132,9 @@ Imports Microsoft.VisualBasic
         Try
             ' In Visual Basic, / on bytes is floating-point division, so each value lies in
             ' 0..1.
-            Dim var_R As Double = CDbl(R / 255)
-            Dim var_G As Double = CDbl(G / 255)
-            Dim var_B As Double = CDbl(B / 255)
+            Dim var_R As Double = R / 255
+            Dim var_G As Double = G / 255
+            Dim var_B As Double = B / 255
 
             ' 0.04045 is where the linear and power parts of the sRGB curve meet. For example,
             ' 128/255 ≈ 0.502 becomes about 0.216.
@@ -211,9 +210,7 @@ Imports Microsoft.VisualBasic
                 var_Z = (7.787 * var_Z) + (16 / 116)
             End If
 
-            Dim CIE_L As Double = (116 * var_Y) - 16
-
-            Return CIE_L
+            Return (116 * var_Y) - 16
         Catch ex As System.Exception
             If ErrMsg(ex) Then Stop
             Return Nothing

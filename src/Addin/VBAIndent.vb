@@ -63,7 +63,7 @@ Namespace Addin
         ' Starts polling even when auto-indent is off. Each tick then checks the setting itself.
         HookTimer.Enabled = True
         If ChangeState Then
-          My.Settings.AutoIndent = ((Not My.Settings.AutoIndent))
+          My.Settings.AutoIndent = Not My.Settings.AutoIndent
           My.Settings.Save()
         End If
         If btnAutoIndent IsNot Nothing AndAlso btnAutoIndent.Control IsNot Nothing Then
@@ -556,7 +556,6 @@ Namespace Addin
     <ComRegisterFunction()> _
     Friend Shared Sub Register(ByVal t As Type)
       Try
-        Dim tp As Type = t
         Dim ProgId As String = t.GetProgId
         If String.IsNullOrEmpty(ProgId) Then ProgId = GetType(VBAIndent).FullName
         ' Runs before the new keys are written.
@@ -577,8 +576,8 @@ Namespace Addin
             AddinCurrentUser.SetValue("CommandLineSafe", &H0, RegistryValueKind.DWord)
             ' LoadBehavior 3 makes the editor load the add-in now and at every startup.
             AddinCurrentUser.SetValue("LoadBehavior", &H3, RegistryValueKind.DWord)
-            AddinCurrentUser.SetValue("FriendlyName", tp.GetDisplayName)
-            AddinCurrentUser.SetValue("Description", tp.GetDescription)
+            AddinCurrentUser.SetValue("FriendlyName", t.GetDisplayName)
+            AddinCurrentUser.SetValue("Description", t.GetDescription)
             AddinCurrentUser.Close()
           Next
         Next

@@ -219,10 +219,6 @@ Namespace Microsoft.Vbe.Interop
             Return Find(ProcName, ProcKind).StartLine
         End Function
 
-        Public Function ProcBodyLine(ProcName As String, ProcKind As vbext_ProcKind) As Integer
-            Return Find(ProcName, ProcKind).BodyLine
-        End Function
-
         Public Function ProcCountLines(ProcName As String, ProcKind As vbext_ProcKind) As Integer
             With Find(ProcName, ProcKind)
                 Return .EndLine - .StartLine + 1
