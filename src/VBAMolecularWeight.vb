@@ -9,8 +9,6 @@ Imports System.Runtime.InteropServices
 <Guid("AAA00961-AA05-AA92-AAAA-000000000210")> _
 <ClassInterface(ClassInterfaceType.AutoDual)> _
 Public Class VBAMolecularWeight
-    Const vbBinaryCompare As CompareMethod = CompareMethod.Binary
-
     Private Const ELEMENTS_COUNT As Integer = 118
 
     ''' <summary>
