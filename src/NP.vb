@@ -94,7 +94,7 @@ Public Class NP
                     Catch ex As Exception
                         If _ErrMsg.ErrMsg(ex) Then Stop
                     End Try
-                ElseIf KeyName.StartsWith("{AAA00961-AA05-AA92-AAAA-000000000") Then
+                ElseIf KeyName.StartsWith("{" & GuidPrefix) Then
                     Try
                         Key.DeleteSubKeyTree(KeyName, False)
                         Key.DeleteSubKey(KeyName, False)

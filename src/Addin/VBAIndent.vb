@@ -69,9 +69,8 @@ Namespace Addin
         If btnAutoIndent IsNot Nothing AndAlso btnAutoIndent.Control IsNot Nothing Then
           Dim Mark As String = "√ "
           Dim caption As String = btnAutoIndent.Control.Caption
-          ' The mark is two characters and is stripped before being reapplied, so repeated toggles
-          ' never stack it.
-          If caption.StartsWith(Mark) Then caption = caption.Substring(2)
+          ' The mark is stripped before being reapplied, so repeated toggles never stack it.
+          If caption.StartsWith(Mark) Then caption = caption.Substring(Mark.Length)
           If My.Settings.AutoIndent Then
             btnAutoIndent.Control.Caption = Mark & caption
           Else
@@ -263,9 +262,9 @@ Namespace Addin
         If StartLine <> -1 Then Return StartLine
       Catch
       End Try
-      ' vbext_pk_Proc is 0. Any nonzero kind is a property accessor that the module already failed
-      ' to locate, so there is nothing else to try.
-      If ProcedureKind Then
+      ' Any kind but vbext_pk_Proc is a property accessor that the module already failed to locate,
+      ' so there is nothing else to try.
+      If ProcedureKind <> Microsoft.Vbe.Interop.vbext_ProcKind.vbext_pk_Proc Then
         ErrMsg("Can not get ProcedureStartLine")
         Return -1
       End If
