@@ -67,11 +67,11 @@ Public Class NP
                     End If
                 Next
                 If Flag Then
-                    Dim Key2 = Key.OpenSubKey(KeyName & "\\CLSID")
+                    Dim ClsidKey = Key.OpenSubKey(KeyName & "\\CLSID")
                     Dim ClsidStr As String = Nothing
-                    If Key2 IsNot Nothing Then
-                        ClsidStr = CStr(Key2.GetValue(""))
-                        Key2.Close()
+                    If ClsidKey IsNot Nothing Then
+                        ClsidStr = CStr(ClsidKey.GetValue(""))
+                        ClsidKey.Close()
                     End If
 
                     ' A missing or empty CLSID default value skips the class key; the ProgID key

@@ -36,11 +36,11 @@ Module _ErrMsg
             ' lower-cased before comparing.
             GetModuleFileName(IntPtr.Zero, buff, buff.Capacity)
 
-            Dim Path1 = System.Reflection.Assembly.GetAssembly(GetType(_ErrMsg)).Location.ToLower
+            Dim AssemblyPath = System.Reflection.Assembly.GetAssembly(GetType(_ErrMsg)).Location.ToLower
 
-            Dim Path2 = buff.ToString.ToLower
+            Dim HostPath = buff.ToString.ToLower
 
-            Return Path1 <> Path2
+            Return AssemblyPath <> HostPath
 
         Catch ex As Exception
             If ErrMsg(ex) Then Stop

@@ -99,11 +99,11 @@ Namespace Addin
         ' Strips an optional line number, colon and spaces followed by "REM-" from the start of a
         ' line, so "10: REM-Dim x" becomes "Dim x". A line whose last text is " REM-" is matched
         ' as a whole.
-        Dim r As New Regex("^((\d+)?:? *REM-|.* REM- *$)", RegexOptions.Multiline)
-        c = r.Replace(c, "")
+        Dim RemRegex As New Regex("^((\d+)?:? *REM-|.* REM- *$)", RegexOptions.Multiline)
+        c = RemRegex.Replace(c, "")
         ' Removes up to four leading spaces per line. A line with six spaces keeps two.
-        Dim r2 As New Regex("^ {1,4}", RegexOptions.Multiline)
-        c = r2.Replace(c, "")
+        Dim LeadingSpacesRegex As New Regex("^ {1,4}", RegexOptions.Multiline)
+        c = LeadingSpacesRegex.Replace(c, "")
         VBComponent.CodeModule.AddFromString(c)
       Catch ex As Exception
         If ErrMsg(ex) Then Stop
